@@ -174,10 +174,14 @@ Public Class clsIMAPServer
 
                         Case "SELECT"
                             'select the inbox/mailbox, so send it the flags and the mail counts
+                            If cGmail.mDataPackResponse = String.Empty Then cGmail.Login()
+                            UpdateLists()
+                            Dim iExists As Integer = 0
+                            If Not cGmail.Messages Is Nothing Then iExists = cGmail.Messages.Length
                             wsock.Send(Me.GetIMAPCommand(IMAP_FLAGS))
                             wsock.Send(Me.GetIMAPCommand(IMAP_PERMFLAGS))
-                            wsock.Send(Me.GetIMAPCommand(IMAP_EXISTS.Replace("{MAILS}", 2)))
-                            wsock.Send(Me.GetIMAPCommand(IMAP_RECENT.Replace("{MAILS}", 1)))
+                            wsock.Send(Me.GetIMAPCommand(IMAP_EXISTS.Replace("{MAILS}", iExists)))
+                            wsock.Send(Me.GetIMAPCommand(IMAP_RECENT.Replace("{MAILS}", cUnreadMessages.Count)))
                             wsock.Send(Me.GetIMAPCommand(sID, IMAP_OK, IMAP_READWRITE, "Completed mail list"))
 
                         Case Else

@@ -258,7 +258,7 @@ Public Class clsMailHandler
     Private sGatCookie As String = ""
 
     'Cookies
-    Private cCookies As CookieCollection
+    Private cCookies As New CookieCollection
 
     Const sReq1 As String = "POST /accounts/ServiceLoginBoxAuth HTTP/1.1" & vbCrLf & _
                        "Host: www.google.com" & vbCrLf & _
@@ -367,11 +367,18 @@ Public Class clsMailHandler
         'Set referrer
         req.Referer = referrer
 
+        'Send through the configured proxy
+        If Settings.UseProxy Then
+            req.Proxy = New WebProxy(Settings.ProxyAddress, Settings.ProxyPort)
+            If Settings.ProxyName <> "" Then
+                req.Proxy.Credentials = New NetworkCredential(Settings.ProxyName, Settings.ProxyPass)
+            End If
+        End If
+
         'add cookies
         Try
             ' A new container is built for each request, so mCookies is the only cookie state kept
-            ' between requests. If mCookies is Nothing, Add throws, the Catch logs it and the
-            ' request goes out without cookies.
+            ' between requests.
             req.CookieContainer = New CookieContainer
             req.CookieContainer.Add(location, mCookies)
         Catch ex As Exception

@@ -7,6 +7,8 @@ Public Class frmAbout
         InitializeComponent()
 
         'Add any initialization after the InitializeComponent() call
+        lblVersion.Text = GPOPPER_VERSION
+        lblBuildDate.Text = IO.File.GetLastWriteTime(Application.ExecutablePath).ToShortDateString
 
     End Sub
 

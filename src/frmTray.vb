@@ -43,7 +43,7 @@ Module modMain
                 rRegKey.SetValue("CheckForUpdates", m_bCheckForUpdates)
                 rRegKey.SetValue("StartWithWindows", m_bStartWithWin)
 
-                Dim rWinStartKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Windows\\CurrentVersion\\Run", True)
+                Dim rWinStartKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\\Microsoft\\Windows\\CurrentVersion\\Run")
                 If m_bStartWithWin = True Then
                     rWinStartKey.SetValue("gPopper", Application.ExecutablePath)
                 Else
@@ -771,4 +771,135 @@ Public Class clsDebugLog
     Public Sub Clear()
         m_sDebugText = sLogStart
     End Sub
+End Class
+
+Public Class frmTray
+
+    Private m_iLastUnread As Integer
+
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+        'Add any initialization after the InitializeComponent() call
+        niTray.Icon = SystemIcons.Application
+        niTray.Text = GPOPPER_TITLE
+        niTray.Visible = True
+
+        AddHandler cGmail.SendingMessage, AddressOf cGmail_SendingMessage
+        AddHandler cGmail.SendSuccess, AddressOf cGmail_SendSuccess
+        AddHandler cGmail.SendFailed, AddressOf cGmail_SendFailed
+
+        If Not (Settings.DisableStartupBT Or Settings.DisableAllBT) Then
+            ShowTip("gPopper is running. POP3 port: " & Settings.POPPort & ", SMTP port: " & Settings.SMTPPort)
+        End If
+
+        If Settings.CheckForNewMail Then
+            tmrCheckMail.Interval = Settings.CheckMail * 60000
+            tmrCheckMail.Enabled = True
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The tray form itself stays out of sight; its handle is still made, so that Close ends
+    ''' Application.Run and the send events can be passed to this thread.
+    ''' </summary>
+    Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
+        If Not IsHandleCreated Then CreateHandle()
+        MyBase.SetVisibleCore(False)
+    End Sub
+
+    Friend Sub ShowTip(ByVal sText As String)
+        niTray.BalloonTipTitle = GPOPPER_TITLE
+        niTray.BalloonTipText = sText
+        niTray.ShowBalloonTip(5000)
+    End Sub
+
+    ''' <summary>
+    ''' The send events come on the SMTP server's thread, so the tip is shown on the tray's.
+    ''' </summary>
+    Private Sub SendTip(ByVal sText As String)
+        If Not Settings.DisableAllBT Then
+            Me.BeginInvoke(New Action(Of String)(AddressOf ShowTip), sText)
+        End If
+    End Sub
+
+    Private Sub cGmail_SendingMessage(ByVal sTo As String)
+        SendTip("Sending message to " & sTo)
+    End Sub
+
+    Private Sub cGmail_SendSuccess(ByVal sTo As String)
+        SendTip("Message sent to " & sTo)
+    End Sub
+
+    Private Sub cGmail_SendFailed(ByVal sTo As String)
+        SendTip("Sending the message to " & sTo & " failed")
+    End Sub
+
+    ''' <summary>
+    ''' Checks the inbox and tips the number of unread messages when it rose since the last check.
+    ''' </summary>
+    Friend Sub CheckNewMail()
+        If Settings.Username = "" Then Exit Sub
+
+        Try
+            If cGmail.mDataPackResponse = String.Empty Then
+                cGmail.Login()
+            Else
+                cGmail.RefreshMessageList()
+            End If
+
+            Dim iUnread As Integer = 0
+            If Not cGmail.Messages Is Nothing Then
+                For Each mMessage As clsMailHandler.Message In cGmail.Messages
+                    If Not CBool(mMessage.Read) Then iUnread += 1
+                Next
+            End If
+
+            If iUnread > m_iLastUnread And Not Settings.DisableAllBT Then
+                ShowTip("You have " & iUnread & " unread messages.")
+            End If
+            m_iLastUnread = iUnread
+
+        Catch ex As Exception
+            cDebug.WriteLine("!! CheckNewMail caused error: " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub tmrCheckMail_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrCheckMail.Tick
+        CheckNewMail()
+    End Sub
+
+    Private Sub mnuAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAbout.Click
+        Dim fAbout As New frmAbout
+        fAbout.ShowDialog()
+    End Sub
+
+    Private Sub mnuDebug_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDebug.Click
+        Dim fLog As New Form
+        Dim txtLog As New TextBox
+        txtLog.Multiline = True
+        txtLog.ReadOnly = True
+        txtLog.ScrollBars = ScrollBars.Both
+        txtLog.Dock = DockStyle.Fill
+        txtLog.Text = cDebug.DebugText
+        fLog.Text = "gPopper Debug Log"
+        fLog.Size = New Size(500, 400)
+        fLog.Controls.Add(txtLog)
+        fLog.Show()
+    End Sub
+
+    Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click
+        If Settings.ConfirmExit Then
+            If MessageBox.Show("Are you sure you want to exit gPopper?", GPOPPER_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then
+                Exit Sub
+            End If
+        End If
+
+        niTray.Visible = False
+        Me.Close()
+    End Sub
+
 End Class
