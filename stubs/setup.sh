@@ -11,7 +11,8 @@ done
 
 mkdir -p certs
 if [ ! -f certs/site.pfx ]; then
-    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=gPopper stand-in CA" \
+    # Each CA is named apart, as Mono finds a trusted CA by its name
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=gPopper stand-in CA $(date +%s%N)" \
         -keyout certs/ca.key -out certs/ca.crt 2>/dev/null
     openssl req -newkey rsa:2048 -nodes -subj "/CN=www.google.com" \
         -keyout certs/site.key -out certs/site.csr 2>/dev/null
