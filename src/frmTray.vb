@@ -436,7 +436,8 @@ Module modMain
             If dblVer > CDbl(GPOPPER_VERSION) Then
                 cDebug.WriteLine("Newer version available")
 
-                fSplash.Visible = False
+                ' The splash belongs to Main's thread, so it is hidden and shown there
+                fSplash.Invoke(New MethodInvoker(Sub() fSplash.Visible = False))
                 If MessageBox.Show("Good news! A newer version of gPopper is available for download" & vbCrLf & vbCrLf & "Do you wish to download " & CStr(dblVer) & " now?", "New Version Alert", MessageBoxButtons.YesNo, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
                     Dim rFD As New SaveFileDialog
                     rFD.CheckFileExists = False
@@ -455,7 +456,7 @@ Module modMain
 
                     End If
                 End If
-                fSplash.Visible = True
+                fSplash.Invoke(New MethodInvoker(Sub() fSplash.Visible = True))
             End If
         Catch ex As Exception
             cDebug.WriteLine("!! CheckLatestVer caused error: " & ex.Message)

@@ -48,21 +48,30 @@ Public Class MailHandlerTests
     Public Sub VersionCheckAsksWhenNewerIsServed()
         Dim cTest As New clsTestSite("1.3")
         fSplash = New frmSplash
+        fSplash.Show()
         Dim tCheck As New Threading.Thread(AddressOf CheckLatestVer)
+        tCheck.IsBackground = True
         tCheck.Start()
 
-        ' Answer the question with No as soon as it shows
+        ' Answer the question with No as soon as it shows, the splash's thread running as Main's
         Dim fQuestion As Form = Nothing
         For i As Integer = 1 To 100
+            Application.DoEvents()
             Threading.Thread.Sleep(100)
-            If Application.OpenForms.Count > 0 Then fQuestion = Application.OpenForms(0)
+            For Each fOpen As Form In Application.OpenForms
+                If fOpen.Text = "New Version Alert" Then fQuestion = fOpen
+            Next
             If fQuestion IsNot Nothing Then Exit For
         Next
         Assert.NotNull(fQuestion)
-        Assert.Equal("New Version Alert", fQuestion.Text)
+        Assert.False(fSplash.Visible)
         fQuestion.Invoke(Sub() fQuestion.DialogResult = DialogResult.No)
 
-        Assert.True(tCheck.Join(10000))
+        While tCheck.IsAlive
+            Application.DoEvents()
+        End While
+        Assert.True(fSplash.Visible)
+        fSplash.Close()
         Assert.Contains("Newer version available", cDebug.DebugText)
     End Sub
 
