@@ -804,12 +804,13 @@ Public Class frmTray
     End Sub
 
     ''' <summary>
-    ''' The tray form itself stays out of sight; its handle is still made, so that Close ends
-    ''' Application.Run and the send events can be passed to this thread.
+    ''' The tray form itself stays out of sight: it is hidden as soon as it is shown. Being shown
+    ''' once makes its handle, so that Close ends Application.Run and the send events can be passed
+    ''' to this thread, and under Mono the timer only ticks in a loop whose form was shown.
     ''' </summary>
     Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
-        If Not IsHandleCreated Then CreateHandle()
-        MyBase.SetVisibleCore(False)
+        MyBase.SetVisibleCore(value)
+        If value Then MyBase.SetVisibleCore(False)
     End Sub
 
     Friend Sub ShowTip(ByVal sText As String)

@@ -57,15 +57,19 @@ Public Class FormsTests
     Public Sub TrayTipsWhenUnreadMailRose()
         Dim cTest As New clsTestSite
         Settings.DisableStartupBT = True
+        Settings.CheckForNewMail = True
+        Settings.CheckMail = 1
         Dim fTray As New frmTray
+        fTray.tmrCheckMail.Interval = 500
+        Dim tExit As New Threading.Timer(Sub() fTray.BeginInvoke(New MethodInvoker(AddressOf fTray.mnuExit.PerformClick)), Nothing, 5000, Threading.Timeout.Infinite)
 
-        fTray.CheckNewMail()
+        Application.Run(fTray)
+        tExit.Dispose()
         Assert.Equal("You have 3 unread messages.", fTray.niTray.BalloonTipText)
 
         fTray.niTray.BalloonTipText = ""
         fTray.CheckNewMail()
         Assert.Equal("", fTray.niTray.BalloonTipText)
-        fTray.niTray.Visible = False
     End Sub
 
     <Fact>
