@@ -3,10 +3,8 @@ Imports System.Net.Sockets
 
 Public Class clsIMAPServer
 
-    Private bDataArray(1024) As Byte
     Private sIMAPUser As String
     Private sIMAPPass As String
-    Private bLoggedIn As Boolean
     Private m_bRunning As Boolean
     Private cUnreadMessages As New Collection
     Private sIMAPListen As Socket
@@ -24,6 +22,15 @@ Public Class clsIMAPServer
     Private Const IMAP_ERROR As String = "BAD"
     Private Const IMAP_OK As String = "OK"
     Private Const IMAP_NO As String = "NO"
+
+    ''' <summary>
+    ''' One mail client's connection: its receive buffer and whether it has logged in.
+    ''' </summary>
+    Private Class clsIMAPSession
+        Public wsock As Socket
+        Public bDataArray(1024) As Byte
+        Public bLoggedIn As Boolean
+    End Class
 
 #Region "IMAP Server"
 
@@ -50,6 +57,7 @@ Public Class clsIMAPServer
                 sIMAPListen = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
                 sIMAPListen.Bind(lPort)
                 sIMAPListen.Listen(10)
+                m_bRunning = True
 
                 'Begin the async process to get connections
                 sIMAPListen.BeginAccept(New AsyncCallback(AddressOf IMAPAccept), sIMAPListen)
@@ -63,7 +71,7 @@ Public Class clsIMAPServer
 
     Public Sub StopServer()
         If m_bRunning Then
-            sIMAPListen.Shutdown(SocketShutdown.Both)
+            sIMAPListen.Close()
             m_bRunning = False
         End If
     End Sub
@@ -90,20 +98,20 @@ Public Class clsIMAPServer
 
     Public Sub IMAPAccept(ByVal iAR As System.IAsyncResult)
         Try
-            bLoggedIn = False
+            Dim cSession As New clsIMAPSession
 
             'Setup sockets and accept the incoming connections
             Dim WSock As System.Net.Sockets.Socket = CType(iAR.AsyncState, System.Net.Sockets.Socket)
-            Dim WSock2 As System.Net.Sockets.Socket = WSock.EndAccept(iAR)
+            cSession.wsock = WSock.EndAccept(iAR)
+
+            'Begin accepting the connections again, whatever becomes of this one
+            WSock.BeginAccept(New AsyncCallback(AddressOf IMAPAccept), WSock)
 
             'Tell the client the server is ready to receive instructions
-            WSock2.Send(Me.GetIMAPCommand(IMAP_START))
+            cSession.wsock.Send(Me.GetIMAPCommand(IMAP_START))
 
             'Ready to accept data from the client
-            WSock2.BeginReceive(bDataArray, 0, bDataArray.Length(), SocketFlags.None, New System.AsyncCallback(AddressOf IMAPData), WSock2)
-
-            'Begin accepting the connections again
-            WSock.BeginAccept(New AsyncCallback(AddressOf IMAPAccept), WSock)
+            cSession.wsock.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length(), SocketFlags.None, New System.AsyncCallback(AddressOf IMAPData), cSession)
 
         Catch ex As Exception
             cDebug.writeLine("!! IMAPAccept caused error: " & ex.Message)
@@ -111,33 +119,30 @@ Public Class clsIMAPServer
     End Sub
 
     Public Sub IMAPData(ByVal iar As IAsyncResult)
+        Dim cSession As clsIMAPSession = CType(iar.AsyncState, clsIMAPSession)
         Try
 
             Dim wsock As System.Net.Sockets.Socket
             Dim iBytesTransferred As Int16
             Dim sData As String
-            Dim iPos As Int16
             Dim sID As String
             Dim sSyncConst As String
 
-            wsock = CType(iar.AsyncState, System.Net.Sockets.Socket)
+            wsock = cSession.wsock
             iBytesTransferred = wsock.EndReceive(iar)
 
             If Not iBytesTransferred = 0 Then
 
-                sData = System.Text.Encoding.Default.GetString(bDataArray, 0, iBytesTransferred)
+                sData = System.Text.Encoding.Default.GetString(cSession.bDataArray, 0, iBytesTransferred)
                 sData = sData.Substring(0, sData.Length - 2)
 
-                sID = sData.Substring(0, 4)
+                'The tag runs to the first space and the command to the next
+                Dim sWords() As String = sData.Split(" "c)
+                sID = sWords(0)
+                sSyncConst = ""
+                If sWords.Length > 1 Then sSyncConst = sWords(1)
 
-                iPos = sData.IndexOf(" ", 5)
-                If iPos > -1 Then
-                    sSyncConst = sData.Substring(5, iPos - 5)
-                Else
-                    sSyncConst = sData.Substring(5)
-                End If
-
-                If Not bLoggedIn Then
+                If Not cSession.bLoggedIn Then
 
                     Select Case sSyncConst.ToUpper
                         Case "CAPABILITY"
@@ -151,7 +156,7 @@ Public Class clsIMAPServer
                                 sIMAPPass = sLoginData(3)
 
                                 If sIMAPUser.ToLower.Replace("@gmail.com", "") = Settings.Username.ToLower And sIMAPPass = Settings.Password Then
-                                    bLoggedIn = True
+                                    cSession.bLoggedIn = True
                                     wsock.Send(Me.GetIMAPCommand(sID, IMAP_OK, "Login to the gPopper server welcome"))
                                 Else
                                     wsock.Send(Me.GetIMAPCommand(sID, IMAP_NO, "Bad gmail username or password"))
@@ -192,7 +197,7 @@ Public Class clsIMAPServer
 
                 Try
                     'loop back with a new async read
-                    wsock.BeginReceive(bDataArray, 0, bDataArray.Length(), SocketFlags.None, New AsyncCallback(AddressOf IMAPData), wsock)
+                    wsock.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length(), SocketFlags.None, New AsyncCallback(AddressOf IMAPData), cSession)
                 Catch ex As Exception
                     cDebug.writeLine("!! IMAPData->BeginReceive caused error: " & ex.Message)
                 End Try
@@ -202,6 +207,7 @@ Public Class clsIMAPServer
 
         Catch ex As Exception
             cDebug.writeLine("!! IMAPData caused error: " & ex.Message)
+            cSession.wsock.Close()
         End Try
 
     End Sub

@@ -76,14 +76,14 @@ Public Class clsPopServer
             Dim cSession As New clsPopSession
             cSession.wsock = WSock.EndAccept(iAR)
 
+            'Begin accepting the connections again, whatever becomes of this one
+            WSock.BeginAccept(New AsyncCallback(AddressOf POPAccept), WSock)
+
             'Tell the client the server is ready to receive instructions
             cSession.wsock.Send(Me.GetPOPCommand(POP_START))
 
             'Ready to accept data from the client
             cSession.wsock.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length, SocketFlags.None, New AsyncCallback(AddressOf POPData), cSession)
-
-            'Begin accepting the connections again
-            WSock.BeginAccept(New AsyncCallback(AddressOf POPAccept), WSock)
 
         Catch ex As Exception
             cDebug.WriteLine("!! POPAccept caused error: " & ex.Message)
@@ -119,6 +119,7 @@ Public Class clsPopServer
 
         Catch ex As Exception
             cDebug.WriteLine("!! POPData caused error: " & ex.Message)
+            cSession.wsock.Close()
         End Try
     End Sub
 

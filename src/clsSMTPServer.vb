@@ -79,14 +79,14 @@ Public Class clsSMTPServer
             Dim cSession As New clsSMTPSession
             cSession.wsock = WSock.EndAccept(iAR)
 
+            'Begin accepting the connections again, whatever becomes of this one
+            WSock.BeginAccept(New AsyncCallback(AddressOf SMTPAccept), WSock)
+
             'Tell the client the server is ready to receive instructions
             cSession.wsock.Send(Me.GetSMTPCommand(SMTP_START))
 
             'Ready to accept data from the client
             cSession.wsock.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length, SocketFlags.None, New AsyncCallback(AddressOf SMTPData), cSession)
-
-            'Begin accepting the connections again
-            WSock.BeginAccept(New AsyncCallback(AddressOf SMTPAccept), WSock)
 
         Catch ex As Exception
             cDebug.WriteLine("!! SMTPAccept caused error: " & ex.Message)
@@ -139,6 +139,7 @@ Public Class clsSMTPServer
 
         Catch ex As Exception
             cDebug.WriteLine("!! SMTPData caused error: " & ex.Message)
+            cSession.wsock.Close()
         End Try
     End Sub
 
