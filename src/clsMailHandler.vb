@@ -334,7 +334,9 @@ Public Class clsMailHandler
 
         ' check for post
         If method = "POST" Then
-            Dim encoding As New ASCIIEncoding '// Use UTF8Encoding for XML request
+            ' ISO-8859-1 gives each character below 256 its own byte, so text and attachment bytes
+            ' go out as they came from the mail client
+            Dim encoding As Encoding = System.Text.Encoding.GetEncoding(28591)
             postDataArray = encoding.GetBytes(postData)
 
             req.Method = "POST"
@@ -603,7 +605,7 @@ Public Class clsMailHandler
         ' Credentials are URL-encoded so that "&", "=" or "+" in them cannot split the form
         ' fields.
         sSource = "continue=" &
-                  HttpUtility.UrlDecode(GOOGLE_LOGIN_URL) &
+                  HttpUtility.UrlEncode(GMAIL_HOST_URL) &
                   "%2Fgmail&service=mail" &
                   "&Email=" &
                   HttpUtility.UrlEncode(Settings.Username()) &
@@ -630,71 +632,71 @@ Public Class clsMailHandler
             mCookieResponseError = True
         End If
 
-        ' Proxy use is off for the rest of login and restored at the end. An exception between
-        ' here and the restore goes to Login's Catch and leaves UseProxy False.
+        ' Proxy use is off for the rest of login and restored at the end, even when a step throws.
         Dim bOldUseProxy As Boolean = Settings.UseProxy
         Settings.UseProxy = False
-
-        Dim gsh As String = ""
-
-        'Extract _sgh variable
-        Dim iSGHstart As Integer = sResponse.IndexOf("_sgh")
-        If (iSGHstart > -1) Then
-            Dim iValueStart As Integer = sResponse.IndexOf("_sgh%3D", iSGHstart) + 7
-            ' The search covers only 40 characters, starting 5 past the value's first character.
-            ' If no "&" is found, Substring throws and login stops here.
-            Dim iValueEnd As Integer = sResponse.IndexOf("&", iValueStart + 5, 40)
-            gsh = sResponse.Substring(iValueStart, iValueEnd - iValueStart)
-        Else
-            cDebug.WriteLine("Unable to find _sgh GET variable.")
-            mCookieResponseError = True
-        End If
-
-        uLocation = New Uri(GMAIL_HOST_URL & "/gmail?_sgh=" & gsh)
-
-        sResponse = MakeWebRequest(uLocation, "GET", GOOGLE_LOGIN_URL, Nothing, False)
-
-        'Set default JS version
-        mJSVersion = "jsVersionNotFound"
-
-        ' Only lowercase letters and digits are captured. The value goes into the compose referrer
-        ' and starts every zx value.
-        Dim mJSVerMatch As Match = Regex.Match(sResponse, "\&ver=([a-z0-9]+)", RegexOptions.Multiline)
-        If (mJSVerMatch.Success) Then
-            mJSVersion = mJSVerMatch.Groups(1).Value
-        Else
-            cDebug.WriteLine("Unabled to find JS Gmail engine version.")
-            mCookieResponseError = True
-        End If
-
-        'determine which request to send
-        Select Case mThreadFetchMode
-            Case ThreadFetchType.AllUnread
-                uLocation = New Uri(GMAIL_HOST_URL & "/gmail?search=query&q=is%3Aunread&view=tl&start=0&init=1&zx=" & MakeUniqueUrl())
-
-            Case ThreadFetchType.Inbox
-                uLocation = New Uri(GMAIL_HOST_URL & "/gmail?search=inbox&view=tl&start=0&init=1&zx=" & MakeUniqueUrl())
-        End Select
-
         Try
-            sResponse = MakeWebRequest(uLocation, "GET", Nothing, Nothing, False)
-        Catch ex As Exception
-            cDebug.WriteLine("Unable to retrieve initial DataPack document: " & ex.Message)
-            mCookieResponseError = True
+            Dim gsh As String = ""
+
+            'Extract _sgh variable
+            Dim iSGHstart As Integer = sResponse.IndexOf("_sgh")
+            If (iSGHstart > -1) Then
+                Dim iValueStart As Integer = sResponse.IndexOf("_sgh%3D", iSGHstart) + 7
+                ' The search covers only 40 characters, starting 5 past the value's first character.
+                ' If no "&" is found, Substring throws and login stops here.
+                Dim iValueEnd As Integer = sResponse.IndexOf("&", iValueStart + 5, 40)
+                gsh = sResponse.Substring(iValueStart, iValueEnd - iValueStart)
+            Else
+                cDebug.WriteLine("Unable to find _sgh GET variable.")
+                mCookieResponseError = True
+            End If
+
+            uLocation = New Uri(GMAIL_HOST_URL & "/gmail?_sgh=" & gsh)
+
+            sResponse = MakeWebRequest(uLocation, "GET", GOOGLE_LOGIN_URL, Nothing, False)
+
+            'Set default JS version
+            mJSVersion = "jsVersionNotFound"
+
+            ' Only lowercase letters and digits are captured. The value goes into the compose referrer
+            ' and starts every zx value.
+            Dim mJSVerMatch As Match = Regex.Match(sResponse, "\&ver=([a-z0-9]+)", RegexOptions.Multiline)
+            If (mJSVerMatch.Success) Then
+                mJSVersion = mJSVerMatch.Groups(1).Value
+            Else
+                cDebug.WriteLine("Unabled to find JS Gmail engine version.")
+                mCookieResponseError = True
+            End If
+
+            'determine which request to send
+            Select Case mThreadFetchMode
+                Case ThreadFetchType.AllUnread
+                    uLocation = New Uri(GMAIL_HOST_URL & "/gmail?search=query&q=is%3Aunread&view=tl&start=0&init=1&zx=" & MakeUniqueUrl())
+
+                Case ThreadFetchType.Inbox
+                    uLocation = New Uri(GMAIL_HOST_URL & "/gmail?search=inbox&view=tl&start=0&init=1&zx=" & MakeUniqueUrl())
+            End Select
+
+            Try
+                sResponse = MakeWebRequest(uLocation, "GET", Nothing, Nothing, False)
+            Catch ex As Exception
+                cDebug.WriteLine("Unable to retrieve initial DataPack document: " & ex.Message)
+                mCookieResponseError = True
+            End Try
+
+            If sResponse = String.Empty Or sResponse Is Nothing Then
+                cDebug.WriteLine("Initial DataPack document did not contain any data.")
+                mCookieResponseError = True
+            End If
+
+            ' The data pack is stored even when an error was flagged. Later calls treat any non-empty
+            ' pack as logged in, and an empty one makes them log in again.
+            mDataPackResponse = sResponse
+            mDataPackTimeStamp = Date.Now
+        Finally
+            'RestoreSDKSettings
+            Settings.UseProxy = bOldUseProxy
         End Try
-
-        If sResponse = String.Empty Or sResponse Is Nothing Then
-            cDebug.WriteLine("Initial DataPack document did not contain any data.")
-            mCookieResponseError = True
-        End If
-
-        ' The data pack is stored even when an error was flagged. Later calls treat any non-empty
-        ' pack as logged in, and an empty one makes them log in again.
-        mDataPackResponse = sResponse
-        mDataPackTimeStamp = Date.Now
-
-        'RestoreSDKSettings
-        Settings.UseProxy = bOldUseProxy
 
         ' The list loads only if no step above flagged an error.
         If Not mCookieResponseError Then
@@ -1059,9 +1061,9 @@ Public Class clsMailHandler
                     sMimeOutgoing = sMimeOutgoing & sBoundry & vbCrLf
                     sMimeOutgoing = sMimeOutgoing & "Content-Disposition: form-data; name=" & Chr(34) & "file" & CStr(i) & Chr(34) & "; filename=" & Chr(34) & mnOutgoingMessage.Attachments(i).Filename & Chr(34) & vbCrLf
                     sMimeOutgoing = sMimeOutgoing & "Content-Type: " & mnOutgoingMessage.Attachments(i).FileType & vbCrLf & vbCrLf
-                    ' The attachment bytes become text through the system's default ANSI code
-                    ' page.
-                    sMimeOutgoing = sMimeOutgoing & System.Text.Encoding.Default.GetString(mnOutgoingMessage.Attachments(i).FileData) & vbCrLf
+                    ' The attachment bytes become one character each, which MakeWebRequest posts
+                    ' as the same bytes.
+                    sMimeOutgoing = sMimeOutgoing & System.Text.Encoding.GetEncoding(28591).GetString(mnOutgoingMessage.Attachments(i).FileData) & vbCrLf
                 Next
             End If
             sMimeOutgoing = sMimeOutgoing & sBoundry & "--" & vbCrLf
@@ -1109,8 +1111,9 @@ Public Class clsMailHandler
             If iValueEnd = -1 Then
                 'NOTE: Eliminate "; boundary..." types of headers.  Only strings with Greater Than ( > ) less than ( < ) are counted
                 iValueEnd = sAllMimeHeaders.IndexOf(";", iValueStart) + 1
-                If iValueEnd = -1 Then
-                    Exit Function
+                If iValueEnd = 0 Then
+                    'Without a ";" the value runs to the end of the last line
+                    iValueEnd = sAllMimeHeaders.Length
                 End If
             End If
 
@@ -1255,7 +1258,7 @@ Public Class clsMailHandler
                 ElseIf sContentType.ToLower = "multipart/related" Then
                     'get boundry - The section header for this content type is stored in a random ALT header
                     If InStr(sXMailer, "IncrediMail") > 0 Then
-                        sMIME_Boundry = sMessage.Substring(sMessage.ToLower.IndexOf("Content-Type" & Chr(34)) + ("Content-Type" & Chr(34)).Length)
+                        sMIME_Boundry = sMessage.Substring(sMessage.ToLower.IndexOf("content-type" & Chr(34)) + ("Content-Type" & Chr(34)).Length)
                         sMIME_Boundry = sMIME_Boundry.Substring(sMIME_Boundry.ToLower.IndexOf("boundary=" & Chr(34)) + ("boundary=" & Chr(34)).Length)
                     Else
                         sMIME_Boundry = sHeaders.Substring(sHeaders.ToLower.IndexOf("boundary=" & Chr(34)) + ("boundary=" & Chr(34)).Length)
@@ -1288,9 +1291,9 @@ Public Class clsMailHandler
                     'Cycle through sArray and process it
                     sMixedMessageBoundry = ""
                     iAttachmentArrayCount = 0
-                    ' One slot per part except one assumed to be the body. Three parts give upper
-                    ' bound 1 (two slots); a single part gives an empty array.
-                    ReDim mAttachmentArray(sArray.GetUpperBound(0) - 3) 'Prepare for the max of theoretical attachments
+                    ' One slot per part, as any part may be an attachment. Three parts give upper
+                    ' bound 2 (three slots).
+                    ReDim mAttachmentArray(sArray.GetUpperBound(0) - 2) 'Prepare for the max of theoretical attachments
 
                     'Cycle through sArray and process it
                     'This is a tricky situation because the section belongs to another multipart cycle
@@ -1320,7 +1323,7 @@ Public Class clsMailHandler
                                 End If
                             Next
 
-                        ElseIf sMixedContentHeader.ToLower.IndexOf("text/plain") > -1 Then
+                        ElseIf sMixedContentHeader.ToLower.IndexOf("text/plain") > -1 And sMixedContentHeader.ToLower.IndexOf("attachment") = -1 Then
                             'Extract the message text
                             sMixedContentMessage = sArray(i).Substring(sArray(i).IndexOf(vbCrLf & vbCrLf) + 4)
                             mnMessage.MessageText = sMixedContentMessage
@@ -1356,9 +1359,9 @@ Public Class clsMailHandler
                             Next
 
                             'Trim file of the header data
-                            sAttachFile = sAttachFile.Substring(0, sAttachFile.IndexOf(vbCrLf & vbCrLf))
-                            ' The base64 text is cut at the first blank line, so the gap before
-                            ' the next delimiter is not decoded.
+                            If sAttachFile.IndexOf(vbCrLf & vbCrLf) > -1 Then sAttachFile = sAttachFile.Substring(0, sAttachFile.IndexOf(vbCrLf & vbCrLf))
+                            ' The base64 text is cut at a blank line if one comes before the next
+                            ' delimiter; the decoder skips the line breaks that are left.
                             mAttachmentArray(iAttachmentArrayCount).FileData = Convert.FromBase64String(sAttachFile)
 
                             'Increment the attachment array
@@ -1366,8 +1369,9 @@ Public Class clsMailHandler
                         End If
                     Next
 
+                    ' Only the filled slots are kept, so the count is the number of attachments read.
+                    ReDim Preserve mAttachmentArray(iAttachmentArrayCount - 1)
                     mnMessage.Attachments = mAttachmentArray
-                    ' The count comes from the array size set above.
                     mnMessage.AttachCount = mnMessage.Attachments.GetUpperBound(0) + 1
                 End If
             Else

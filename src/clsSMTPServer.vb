@@ -103,7 +103,8 @@ Public Class clsSMTPServer
                 Exit Sub
             End If
 
-            cSession.sBuffer &= System.Text.Encoding.Default.GetString(cSession.bDataArray, 0, iBytesTransferred)
+            ' One character a byte, so that the message's bytes reach the site as they came
+            cSession.sBuffer &= System.Text.Encoding.GetEncoding(28591).GetString(cSession.bDataArray, 0, iBytesTransferred)
 
             Dim iPos As Integer
             Do

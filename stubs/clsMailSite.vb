@@ -40,6 +40,7 @@ Public Class clsMailSite
         Public sSubject As String
         Public sBody As String
         Public aAttachments As New List(Of String)
+        Public aAttachmentData As New List(Of Byte())
     End Class
 
     Public ReadOnly Inbox As New List(Of clsSiteMessage)
@@ -262,8 +263,12 @@ Public Class clsMailSite
                     Dim qForm As Specialized.NameValueCollection = HttpUtility.ParseQueryString(sBody)
                     If (qForm("Email") & "").ToLower.Replace("@gmail.com", "") = m_sUser And qForm("Passwd") = m_sPass Then
                         m_sSID = RandomValue()
-                        m_sSGH = RandomValue()
                         sExtraHeaders = "Set-Cookie: SID=" & m_sSID & "; Domain=.google.com; Path=/" & vbCrLf
+                        ' The browser goes on to the continue address; only the mail page's gets a session handle
+                        If qForm("continue") <> "https://gmail.google.com/gmail" Then
+                            Return Page("<script>location.replace(""" & qForm("continue") & """);</script>")
+                        End If
+                        m_sSGH = RandomValue()
                         Return Page("<script>location.replace(""https://gmail.google.com/gmail?_sgh%3D" & m_sSGH & "&service=mail&continue=https%3A%2F%2Fgmail.google.com%2Fgmail"");</script>")
                     End If
                     Return Page("Username and password do not match. Please try again.")
@@ -365,10 +370,13 @@ Public Class clsMailSite
             Dim sValue As String = sPart.Substring(iBlank + 4)
             If sValue.EndsWith(vbCrLf) Then sValue = sValue.Substring(0, sValue.Length - 2)
 
+            ' The body came one character a byte: files stay bytes, fields are the page's UTF-8
+            Dim bValue() As Byte = Encoding.GetEncoding(28591).GetBytes(sValue)
             Dim sName As String = Between(sPartHeaders, "name=""")
-            dFields(sName) = sValue
+            dFields(sName) = Encoding.UTF8.GetString(bValue)
             If sPartHeaders.IndexOf("filename=""") > -1 Then
-                mSent.aAttachments.Add(Between(sPartHeaders, "filename=""") & " (" & sValue.Length & " bytes)")
+                mSent.aAttachments.Add(Between(sPartHeaders, "filename=""") & " (" & bValue.Length & " bytes)")
+                mSent.aAttachmentData.Add(bValue)
             End If
         Next
 

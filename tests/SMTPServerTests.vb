@@ -20,25 +20,32 @@ Public Class SMTPServerTests
     Public Sub SendsTextAndMultipartMail()
         Dim cTest As New clsTestSite
 
+        ' To as the last header, and an 8-bit UTF-8 body
         Assert.StartsWith("250", SendMessage("alice@example.org",
-            "To: Alice <alice@example.org>" & vbCrLf & "Subject: Lunch" & vbCrLf &
-            "Content-Type: text/plain; charset=us-ascii" & vbCrLf & vbCrLf & "Noon?" & vbCrLf & ".done" & vbCrLf))
+            "Subject: Lunch" & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf &
+            "To: Alice <alice@example.org>" & vbCrLf & vbCrLf & "Noon? Grüße" & vbCrLf & ".done" & vbCrLf))
 
+        ' A body, an html part and two attachments, each with one line break before the next delimiter
         Assert.StartsWith("250", SendMessage("tester@gmail.com",
             "To: tester@gmail.com" & vbCrLf & "Subject: Notes" & vbCrLf &
             "Content-Type: multipart/mixed;" & vbCrLf & " boundary=""xyz""" & vbCrLf & vbCrLf &
             "--xyz" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "See the notes." & vbCrLf &
-            "--xyz" & vbCrLf & "Content-Type: application/octet-stream; name=""notes.txt""" & vbCrLf &
+            "--xyz" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<p>See the notes.</p>" & vbCrLf &
+            "--xyz" & vbCrLf & "Content-Type: text/plain; name=""notes.txt""" & vbCrLf &
             "Content-Disposition: attachment; filename=""notes.txt""" & vbCrLf &
-            "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "bm90ZXM=" & vbCrLf & vbCrLf & "--xyz--" & vbCrLf))
+            "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "bm90ZXM=" & vbCrLf &
+            "--xyz" & vbCrLf & "Content-Type: application/octet-stream; name=""data.bin""" & vbCrLf &
+            "Content-Disposition: attachment; filename=""data.bin""" & vbCrLf &
+            "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "AMj/gA==" & vbCrLf & "--xyz--" & vbCrLf))
 
         Assert.Equal(2, cTest.cSite.Sent.Count)
         Assert.Equal("Alice <alice@example.org>", cTest.cSite.Sent(0).sTo)
         Assert.Equal("Lunch", cTest.cSite.Sent(0).sSubject)
-        Assert.Equal("Noon?" & vbCrLf & ".done" & vbCrLf, cTest.cSite.Sent(0).sBody)
+        Assert.Equal("Noon? Grüße" & vbCrLf & ".done" & vbCrLf, cTest.cSite.Sent(0).sBody)
         Assert.Equal("Notes", cTest.cSite.Sent(1).sSubject)
         Assert.Equal("See the notes." & vbCrLf, cTest.cSite.Sent(1).sBody)
-        Assert.Equal("notes.txt (5 bytes)", cTest.cSite.Sent(1).aAttachments(0))
+        Assert.Equal({"notes.txt (5 bytes)", "data.bin (4 bytes)"}, cTest.cSite.Sent(1).aAttachments)
+        Assert.Equal(New Byte() {0, 200, 255, 128}, cTest.cSite.Sent(1).aAttachmentData(1))
 
         ' The message to the account itself is in the POP3 listing
         Using cClient As New clsLineClient(clsTestSite.POP_PORT)
