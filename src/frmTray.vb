@@ -18,7 +18,7 @@ Module modMain
         Public Sub SaveSettings()
             Try
 
-                Registry.CurrentUser.CreateSubKey("Software\\gPopper")
+                Registry.CurrentUser.CreateSubKey("Software\\gPopper").Close()
 
                 Dim rRegKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\\gPopper", True)
                 Dim Enc As New clsTripleDES
@@ -35,6 +35,7 @@ Module modMain
                 rRegKey.SetValue("MarkDownloadedAsRead", m_bMarkDownloadedRead)
                 rRegKey.SetValue("XMLOutput", m_bXMLOutput)
                 rRegKey.SetValue("XMLPath", m_sXMLPath)
+                rRegKey.SetValue("LogMessages", m_bLogMessages)
                 rRegKey.SetValue("ConfirmExit", m_bConfirmExit)
                 rRegKey.SetValue("CheckAllPages", m_bCheckAllPages)
                 rRegKey.SetValue("DisableStartupBT", m_bDisableStartupBT)
@@ -49,12 +50,14 @@ Module modMain
                 Else
                     rWinStartKey.DeleteValue("gPopper", False)
                 End If
+                rWinStartKey.Close()
 
                 rRegKey.SetValue("UseProxy", m_bUseProxy)
                 rRegKey.SetValue("ProxyAddress", m_sProxyAddress)
                 rRegKey.SetValue("ProxyPort", m_sProxyPort)
                 rRegKey.SetValue("ProxyName", m_sProxyName)
                 rRegKey.SetValue("ProxyPass", m_sProxyPass)
+                rRegKey.Close()
 
             Catch ex As Exception
                 cDebug.WriteLine("!! SaveSettings caused error: " & ex.Message)
@@ -70,6 +73,7 @@ Module modMain
                 Dim sBrowserCmd As String = "HTTP\shell\open\command\"
                 Dim rCLR As RegistryKey = Registry.ClassesRoot.OpenSubKey(sBrowserCmd, False)
                 Dim sBrowser As String = UCase(rCLR.GetValue(""))
+                rCLR.Close()
                 If sBrowser Is Nothing Then
                     cDebug.WriteLine("Unable to determine default browser.  Defaulting to Internet Explorer.")
                     m_sBrowserPath = "iexplore.exe"
@@ -86,7 +90,7 @@ Module modMain
             End Try
 
             Try
-                Registry.CurrentUser.CreateSubKey("Software\\gPopper")
+                Registry.CurrentUser.CreateSubKey("Software\\gPopper").Close()
 
                 Dim rRegKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\\gPopper", False)
                 Dim Enc As New clsTripleDES
@@ -131,6 +135,7 @@ Module modMain
                 m_sProxyPort = CType(rRegKey.GetValue("ProxyPort", 8080), Short)
                 m_sProxyName = CStr(rRegKey.GetValue("ProxyName", ""))
                 m_sProxyPass = CStr(rRegKey.GetValue("ProxyPass", ""))
+                rRegKey.Close()
 
             Catch ex As Exception
                 cDebug.WriteLine("!! LoadSettings caused error: " & ex.Message)
@@ -391,7 +396,7 @@ Module modMain
     Public Const GPOPPER_VERSION As String = "1.2"
     Public Const GPOPPER_TITLE As String = "gPopper for GMail"
     Public Const VERSION_FILE As String = "http://downloads.example/gPopper/getversion.asp"
-    Public Const PROGRAM_URL As String = "http://downloads.example/downloads/gPopper_v1.0.1.zip"
+    Public Const PROGRAM_URL As String = "http://downloads.example/downloads/gPopper_v{VER}.zip"
 
 
     Private tCheckLatest As New Threading.Thread(AddressOf CheckLatestVer)
@@ -414,6 +419,7 @@ Module modMain
             sConnect = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             sConnect.Connect(New IPEndPoint(IPAddress.Parse("127.0.0.1"), iPort))
             If sConnect.Connected = True Then
+                sConnect.Close()
                 Return True
             Else
                 Return False
@@ -448,7 +454,7 @@ Module modMain
                     If rFD.ShowDialog <> DialogResult.Cancel Then
                         Dim rWeb As WebClient = New WebClient()
                         cDebug.WriteLine("Downloading new ver")
-                        rWeb.DownloadFile(PROGRAM_URL, rFD.FileName)
+                        rWeb.DownloadFile(PROGRAM_URL.Replace("{VER}", CStr(dblVer)), rFD.FileName)
                         cDebug.WriteLine("Saved new ver to disk")
                         MessageBox.Show("Saved new version to: " & vbCrLf & vbCrLf & rFD.FileName, "New Version", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Process.Start(rFD.FileName)
@@ -507,6 +513,8 @@ Module modMain
 
             Application.DoEvents()
             cDebug.WriteLine("Starting new version thread")
+            ' Its dialogs need a single-threaded apartment
+            tCheckLatest.SetApartmentState(ApartmentState.STA)
             tCheckLatest.Start()
 
             Do While (tCheckLatest.ThreadState = Threading.ThreadState.Running _

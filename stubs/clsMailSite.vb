@@ -254,8 +254,9 @@ Public Class clsMailSite
             Case "downloads.example"
                 If uTarget.AbsolutePath = "/gPopper/getversion.asp" Then
                     Return Encoding.ASCII.GetBytes(Version)
-                ElseIf uTarget.AbsolutePath = "/downloads/gPopper_v1.0.1.zip" Then
-                    Return MakeZip()
+                ElseIf uTarget.AbsolutePath.StartsWith("/downloads/gPopper_v") And uTarget.AbsolutePath.EndsWith(".zip") Then
+                    ' Every version's package, named after its version
+                    Return MakeZip(uTarget.AbsolutePath.Substring(20, uTarget.AbsolutePath.Length - 24))
                 End If
 
             Case "www.google.com"
@@ -411,11 +412,11 @@ Public Class clsMailSite
         Return Encoding.UTF8.GetBytes("<html><body>" & sContent & "</body></html>")
     End Function
 
-    Private Function MakeZip() As Byte()
+    Private Function MakeZip(ByVal sVersion As String) As Byte()
         Dim msZip As New MemoryStream
         Using zArchive As New Compression.ZipArchive(msZip, Compression.ZipArchiveMode.Create, True)
             Using wEntry As New StreamWriter(zArchive.CreateEntry("readme.txt").Open())
-                wEntry.Write("gPopper " & Version)
+                wEntry.Write("gPopper " & sVersion)
             End Using
         End Using
         Return msZip.ToArray

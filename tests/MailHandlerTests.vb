@@ -54,16 +54,7 @@ Public Class MailHandlerTests
         tCheck.Start()
 
         ' Answer the question with No as soon as it shows, the splash's thread running as Main's
-        Dim fQuestion As Form = Nothing
-        For i As Integer = 1 To 100
-            Application.DoEvents()
-            Threading.Thread.Sleep(100)
-            For Each fOpen As Form In Application.OpenForms
-                If fOpen.Text = "New Version Alert" Then fQuestion = fOpen
-            Next
-            If fQuestion IsNot Nothing Then Exit For
-        Next
-        Assert.NotNull(fQuestion)
+        Dim fQuestion As Form = WaitForForm("New Version Alert")
         Assert.False(fSplash.Visible)
         fQuestion.Invoke(Sub() fQuestion.DialogResult = DialogResult.No)
 
@@ -74,6 +65,55 @@ Public Class MailHandlerTests
         fSplash.Close()
         Assert.Contains("Newer version available", cDebug.DebugText)
     End Sub
+
+    <Fact>
+    Public Sub DownloadsTheNewerVersion()
+        Dim cTest As New clsTestSite("1.3")
+        Dim sZip As String = Path.Combine(Path.GetTempPath, "gPopper-test-download.zip")
+        File.Delete(sZip)
+        fSplash = New frmSplash
+        fSplash.Show()
+        Dim tCheck As New Threading.Thread(AddressOf CheckLatestVer)
+        tCheck.IsBackground = True
+        tCheck.Start()
+
+        ' Yes, then the file name in the save dialog, then OK
+        Dim fQuestion As Form = WaitForForm("New Version Alert")
+        fQuestion.Invoke(Sub() fQuestion.DialogResult = DialogResult.Yes)
+        Dim fSave As Form = WaitForForm("Save gPopper zip file as...")
+        fSave.Invoke(Sub()
+                         For Each cControl As Control In fSave.Controls
+                             If TypeOf cControl Is ComboBox AndAlso CType(cControl, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then cControl.Text = sZip
+                         Next
+                         For Each cControl As Control In fSave.Controls
+                             If cControl.Text = "Save" Then CType(cControl, Button).PerformClick()
+                         Next
+                     End Sub)
+        Dim fSaved As Form = WaitForForm("New Version")
+        fSaved.Invoke(Sub() fSaved.DialogResult = DialogResult.OK)
+        tCheck.Join(10000)
+        fSplash.Close()
+
+        Using zArchive As Compression.ZipArchive = Compression.ZipFile.OpenRead(sZip)
+            Using rEntry As New StreamReader(zArchive.Entries(0).Open)
+                Assert.Equal("gPopper 1.3", rEntry.ReadToEnd)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs this thread's loop until a form with the title shows, and returns it.
+    ''' </summary>
+    Private Function WaitForForm(ByVal sText As String) As Form
+        For i As Integer = 1 To 100
+            Application.DoEvents()
+            Threading.Thread.Sleep(100)
+            For Each fOpen As Form In Application.OpenForms
+                If fOpen.Text = sText And fOpen.Visible Then Return fOpen
+            Next
+        Next
+        Return Nothing
+    End Function
 
     <Fact>
     Public Sub RequestsGoThroughTheProxy()
