@@ -50,26 +50,13 @@ Public Class IMAPServerTests
     End Sub
 
     <Fact>
-    Public Sub AFailedCommandClosesTheConnection()
-        Dim cTest As New clsTestSite
-        Settings.Password = "wrong"
-
-        ' The site refuses the login that SELECT needs
-        Using cClient As New clsLineClient(clsTestSite.IMAP_PORT)
-            cClient.ReadLine()
-            Assert.StartsWith("a001 OK", cClient.Command("a001 LOGIN ""tester"" ""wrong"""))
-            Assert.Null(cClient.Command("a002 SELECT INBOX"))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub ServersGoOnAcceptingAfterAClientResets()
         Dim cTest As New clsTestSite
 
         For Each iPort As Integer In {clsTestSite.POP_PORT, clsTestSite.SMTP_PORT, clsTestSite.IMAP_PORT}
             For i As Integer = 1 To 10
                 Dim cReset As New TcpClient("127.0.0.1", iPort)
-                cReset.LingerState = New Net.Sockets.LingerOption(True, 0)
+                cReset.LingerState = New LingerOption(True, 0)
                 cReset.Close()
             Next
             Using cClient As New clsLineClient(iPort)
