@@ -55,6 +55,7 @@ Public Class MailHandlerTests
 
         ' Answer the question with No as soon as it shows, the splash's thread running as Main's
         Dim fQuestion As Form = WaitForForm("New Version Alert")
+        Assert.NotNull(fQuestion)
         Assert.False(fSplash.Visible)
         fQuestion.Invoke(Sub() fQuestion.DialogResult = DialogResult.No)
 
