@@ -10,7 +10,7 @@ Public Class clsIMAPServer
     Private sIMAPListen As Socket
 
     Private Const IMAP_START As String = "* OK IMAP4 gPopper Ready localhost"
-    Private Const IMAP_COMPATIBILITY As String = "* CAPABILITY IMAP4 IMAP4rev1 ACL QUOTA NAMESPACE UIDPLUS ID NO_ATOMIC_RENAME UNSELECT CHILDREN MULTIAPPEND SORT THREAD=ORDEREDSUBJECT THREAD=REFERENCES IDLE"
+    Private Const IMAP_CAPABILITY As String = "* CAPABILITY IMAP4 IMAP4rev1 ACL QUOTA NAMESPACE UIDPLUS ID NO_ATOMIC_RENAME UNSELECT CHILDREN MULTIAPPEND SORT THREAD=ORDEREDSUBJECT THREAD=REFERENCES IDLE"
     Private Const IMAP_LIST As String = "* LIST (\Noselect) ""gPopper"" """""
     Private Const IMAP_FLAGS As String = "* FLAGS (\Flagged \Deleted \Seen)"
     Private Const IMAP_PERMFLAGS As String = "* OK [PERMANENTFLAGS (\Deleted \Seen \*)]"
@@ -126,7 +126,7 @@ Public Class clsIMAPServer
             Dim iBytesTransferred As Int16
             Dim sData As String
             Dim sID As String
-            Dim sSyncConst As String
+            Dim sCommand As String
 
             wsock = cSession.wsock
             iBytesTransferred = wsock.EndReceive(iar)
@@ -139,15 +139,15 @@ Public Class clsIMAPServer
                 'The tag runs to the first space and the command to the next
                 Dim sWords() As String = sData.Split(" "c)
                 sID = sWords(0)
-                sSyncConst = ""
-                If sWords.Length > 1 Then sSyncConst = sWords(1)
+                sCommand = ""
+                If sWords.Length > 1 Then sCommand = sWords(1)
 
                 If Not cSession.bLoggedIn Then
 
-                    Select Case sSyncConst.ToUpper
+                    Select Case sCommand.ToUpper
                         Case "CAPABILITY"
-                            wsock.Send(Me.GetIMAPCommand(IMAP_COMPATIBILITY))
-                            wsock.Send(Me.GetIMAPCommand(sID, IMAP_OK, sSyncConst))
+                            wsock.Send(Me.GetIMAPCommand(IMAP_CAPABILITY))
+                            wsock.Send(Me.GetIMAPCommand(sID, IMAP_OK, sCommand))
                         Case "LOGIN"
 
                             Dim sLoginData() As String = sData.Split(New Char() {""""c})
@@ -171,7 +171,7 @@ Public Class clsIMAPServer
 
                 Else
 
-                    Select Case sSyncConst.ToUpper
+                    Select Case sCommand.ToUpper
                         Case "LIST"
                             'just return nothing since there is no user, we only have one user
                             wsock.Send(Me.GetIMAPCommand(IMAP_LIST))
