@@ -260,7 +260,7 @@ Public Class clsMailHandler
     'Cookies
     Private cCookies As New CookieCollection
 
-    Const sReq1 As String = "POST /accounts/ServiceLoginBoxAuth HTTP/1.1" & vbCrLf & _
+    Const sLoginRequest As String = "POST /accounts/ServiceLoginBoxAuth HTTP/1.1" & vbCrLf & _
                        "Host: www.google.com" & vbCrLf & _
                        "User-Agent: PopGoesTheGMAIL" & vbCrLf & _
                        "Accept: */*" & vbCrLf & _
@@ -276,25 +276,25 @@ Public Class clsMailHandler
 
 
     ''' <summary>
-    ''' Builds the raw login request text from sReq1. The user name goes in unencoded and
+    ''' Builds the raw login request text from sLoginRequest. The user name goes in unencoded and
     ''' "%40gmail.com" follows it, so pass only the part before the @.
     ''' </summary>
-    Public Function GetReq1Bytes(ByVal sUser As String, ByVal sPass As String) As String
-        Dim sReq1WithData As String
+    Public Function GetLoginRequest(ByVal sUser As String, ByVal sPass As String) As String
+        Dim sRequest As String
 
-        sReq1WithData = sReq1
+        sRequest = sLoginRequest
 
-        sReq1WithData = sReq1WithData.Replace("[USERNAME]", sUser)
-        sReq1WithData = sReq1WithData.Replace("[PASSWORD]", sPass)
+        sRequest = sRequest.Replace("[USERNAME]", sUser)
+        sRequest = sRequest.Replace("[PASSWORD]", sPass)
 
         ' The count is a Short, so a body over 32767 characters overflows here.
-        Dim iLength As Short = sReq1WithData.Substring(sReq1WithData.IndexOf(vbCrLf & vbCrLf) + 4).Length
+        Dim iLength As Short = sRequest.Substring(sRequest.IndexOf(vbCrLf & vbCrLf) + 4).Length
         ' The text after the first blank line is the form body plus the trailing CRLF CRLF.
         ' Dropping those 4 characters gives Content-Length: a 104-character tail yields "100".
         iLength -= 4
-        sReq1WithData = sReq1WithData.Replace("[CLEN]", iLength)
+        sRequest = sRequest.Replace("[CLEN]", iLength)
 
-        Return sReq1WithData
+        Return sRequest
     End Function
 
     ''' <summary>
@@ -636,7 +636,7 @@ Public Class clsMailHandler
         Dim bOldUseProxy As Boolean = Settings.UseProxy
         Settings.UseProxy = False
         Try
-            Dim gsh As String = ""
+            Dim sSGH As String = ""
 
             'Extract _sgh variable
             Dim iSGHstart As Integer = sResponse.IndexOf("_sgh")
@@ -645,13 +645,13 @@ Public Class clsMailHandler
                 ' The search covers only 40 characters, starting 5 past the value's first character.
                 ' If no "&" is found, Substring throws and login stops here.
                 Dim iValueEnd As Integer = sResponse.IndexOf("&", iValueStart + 5, 40)
-                gsh = sResponse.Substring(iValueStart, iValueEnd - iValueStart)
+                sSGH = sResponse.Substring(iValueStart, iValueEnd - iValueStart)
             Else
                 cDebug.WriteLine("Unable to find _sgh GET variable.")
                 mCookieResponseError = True
             End If
 
-            uLocation = New Uri(GMAIL_HOST_URL & "/gmail?_sgh=" & gsh)
+            uLocation = New Uri(GMAIL_HOST_URL & "/gmail?_sgh=" & sSGH)
 
             sResponse = MakeWebRequest(uLocation, "GET", GOOGLE_LOGIN_URL, Nothing, False)
 
@@ -881,10 +881,8 @@ Public Class clsMailHandler
 
         Dim i As Short
         Dim sMailArray As String()
-        Dim sResponse As String
 
-        sResponse = rawResponse
-        sMailArray = Split(sResponse, "D([" & Chr(34) & "t" & Chr(34) & ",[")
+        sMailArray = Split(rawResponse, "D([" & Chr(34) & "t" & Chr(34) & ",[")
 
         'trim up array
         For i = 1 To sMailArray.GetUpperBound(0)
@@ -976,15 +974,14 @@ Public Class clsMailHandler
             ' receives it with "--" in front, the delimiter form used inside the body; the
             ' Content-Type header carries it bare.
             Dim sBoundry As String = "---------------------------29656216" & rRandom.Next(1000000, 9999999)
-            Dim oReturnedText
 
             'Ensure cookies are loaded
             If mDataPackResponse = String.Empty Then
                 Login()
             End If
 
-            'Email data is not sent with standard carriage returns (ASCII 13), it is in the $a1 format
-            'strip out all ASCII 13 references like $0D and then rebuild to MIME text
+            'Email data is not sent with standard carriage returns (ASCII 13), it is in the quoted-printable format
+            'strip out all ASCII 13 references like =0D and then rebuild to MIME text
             sData = Replace(sData, "=0D", String.Empty)
 
             sPostData = MessageBuilder("--" & sBoundry, sData)
@@ -993,8 +990,7 @@ Public Class clsMailHandler
             rawResponse = MakeWebRequest(location, "POST", referrer, sPostData, True, "multipart/form-data; boundary=" & sBoundry)
 
             'Look for success message
-            oReturnedText = rawResponse
-            If (oReturnedText.IndexOf("Your message has been sent.") > -1) Then
+            If (rawResponse.IndexOf("Your message has been sent.") > -1) Then
                 RaiseEvent SendSuccess(sTo)
                 Return True
             Else
@@ -1020,10 +1016,10 @@ Public Class clsMailHandler
             Dim mnOutgoingMessage As Message
             Dim sMimeOutgoing As String
 
-            'Decode the POPPER$A1 MIME format into a message structure
+            'Decode the MIME message into a message structure
             mnOutgoingMessage = MimeDecoder(sBoundry, sMimeData)
 
-            'Re-Encode $a1 message structure into a format Gmail accepts
+            'Re-Encode the message structure into a format Gmail accepts
             Dim i As Short
             sMimeOutgoing = sBoundry & vbCrLf
             sMimeOutgoing = sMimeOutgoing & "Content-Disposition: form-data; name=" & Chr(34) & "view" & Chr(34) & vbCrLf & vbCrLf
