@@ -54,7 +54,7 @@ Module modMain
 
                 rRegKey.SetValue("UseProxy", m_bUseProxy)
                 rRegKey.SetValue("ProxyAddress", m_sProxyAddress)
-                rRegKey.SetValue("ProxyPort", m_sProxyPort)
+                rRegKey.SetValue("ProxyPort", m_iProxyPort)
                 rRegKey.SetValue("ProxyName", m_sProxyName)
                 rRegKey.SetValue("ProxyPass", m_sProxyPass)
                 rRegKey.Close()
@@ -132,7 +132,7 @@ Module modMain
                 ' Proxy Settings
                 m_bUseProxy = CBool(rRegKey.GetValue("UseProxy", False))
                 m_sProxyAddress = CStr(rRegKey.GetValue("ProxyAddress", ""))
-                m_sProxyPort = CType(rRegKey.GetValue("ProxyPort", 8080), Short)
+                m_iProxyPort = CType(rRegKey.GetValue("ProxyPort", 8080), Short)
                 m_sProxyName = CStr(rRegKey.GetValue("ProxyName", ""))
                 m_sProxyPass = CStr(rRegKey.GetValue("ProxyPass", ""))
                 rRegKey.Close()
@@ -260,10 +260,10 @@ Module modMain
         End Property
         Public Property ProxyPort() As Short
             Get
-                Return m_sProxyPort
+                Return m_iProxyPort
             End Get
             Set(ByVal Value As Short)
-                m_sProxyPort = Value
+                m_iProxyPort = Value
             End Set
         End Property
         Public Property ProxyName() As String
@@ -366,7 +366,7 @@ Module modMain
 
         Private m_bUseProxy As Boolean
         Private m_sProxyAddress As String
-        Private m_sProxyPort As Short
+        Private m_iProxyPort As Short
         Private m_sProxyName As String
         Private m_sProxyPass As String
 
@@ -417,7 +417,7 @@ Module modMain
         Try
             Dim sConnect As Socket
             sConnect = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            sConnect.Connect(New IPEndPoint(IPAddress.Parse("127.0.0.1"), iPort))
+            sConnect.Connect(New IPEndPoint(IPAddress.Loopback, iPort))
             If sConnect.Connected = True Then
                 sConnect.Close()
                 Return True
@@ -608,7 +608,7 @@ Module modMain
         cDebug.WriteLine("User closed main app")
 
         ' Unload the servers
-        fSplash.lblgPopperLoad.Text = "Closing gPopper v1.2..."
+        fSplash.lblgPopperLoad.Text = "Closing gPopper v" & GPOPPER_VERSION & "..."
         fSplash.Visible = True
         fSplash.UpdateStatus("Closing down gPopper...", 0)
 
@@ -736,9 +736,8 @@ Public Class clsTripleDES
 
                 ' define the string to hold the decrypted value
                 ' translate out of the multi-byte unicode and into 8-bit local charset
-                Dim m_utf8l As New UTF8Encoding
                 Dim plainText As String
-                plainText = m_utf8l.GetString(plainBytes)
+                plainText = utf8.GetString(plainBytes)
 
                 ' return the result to the calling procedure
                 Return plainText
@@ -765,7 +764,7 @@ Public Class clsDebugLog
 
 
     Public Sub New()
-        sLogStart = "gPopper DEBUG LOG v1.2" & vbCrLf & "Started " & DateTime.UtcNow.ToString & vbCrLf & "----------------------" & vbCrLf & vbCrLf
+        sLogStart = "gPopper DEBUG LOG v" & GPOPPER_VERSION & vbCrLf & "Started " & DateTime.UtcNow.ToString & vbCrLf & "----------------------" & vbCrLf & vbCrLf
         Call Clear()
     End Sub
 
