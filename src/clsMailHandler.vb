@@ -228,6 +228,9 @@ Public Class clsMailHandler
     Const GOOGLE_LOGIN_URL As String = "https://www.google.com/accounts/ServiceLoginBoxAuth"
     Const GOOGLE_LOGIN_REFERRER_URL As String = "https://www.google.com/accounts/ServiceLoginBox?service=mail&continue=https%3A%2F%2Fgmail.google.com%2Fgmail"
     Const GMAIL_HOST_URL As String = "https://" & GMAIL_DOMAIN
+    ' ISO-8859-1 maps each byte to one character below 256 and back, so the bytes that the mail
+    ' client sent reach the site as they came. The SMTP server reads with it too.
+    Friend Shared ReadOnly LATIN1 As Encoding = Encoding.GetEncoding(28591)
     Private iFailCount As Short = 0
     Private sPostData As String
     Private location As Uri
@@ -334,9 +337,7 @@ Public Class clsMailHandler
 
         ' check for post
         If method = "POST" Then
-            ' ISO-8859-1 gives each character below 256 its own byte, so text and attachment bytes
-            ' go out as they came from the mail client
-            Dim encoding As Encoding = System.Text.Encoding.GetEncoding(28591)
+            Dim encoding As Encoding = LATIN1
             postDataArray = encoding.GetBytes(postData)
 
             req.Method = "POST"
@@ -1057,9 +1058,7 @@ Public Class clsMailHandler
                     sMimeOutgoing = sMimeOutgoing & sBoundry & vbCrLf
                     sMimeOutgoing = sMimeOutgoing & "Content-Disposition: form-data; name=" & Chr(34) & "file" & CStr(i) & Chr(34) & "; filename=" & Chr(34) & mnOutgoingMessage.Attachments(i).Filename & Chr(34) & vbCrLf
                     sMimeOutgoing = sMimeOutgoing & "Content-Type: " & mnOutgoingMessage.Attachments(i).FileType & vbCrLf & vbCrLf
-                    ' The attachment bytes become one character each, which MakeWebRequest posts
-                    ' as the same bytes.
-                    sMimeOutgoing = sMimeOutgoing & System.Text.Encoding.GetEncoding(28591).GetString(mnOutgoingMessage.Attachments(i).FileData) & vbCrLf
+                    sMimeOutgoing = sMimeOutgoing & LATIN1.GetString(mnOutgoingMessage.Attachments(i).FileData) & vbCrLf
                 Next
             End If
             sMimeOutgoing = sMimeOutgoing & sBoundry & "--" & vbCrLf

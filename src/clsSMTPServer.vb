@@ -103,8 +103,7 @@ Public Class clsSMTPServer
                 Exit Sub
             End If
 
-            ' One character a byte, so that the message's bytes reach the site as they came
-            cSession.sBuffer &= System.Text.Encoding.GetEncoding(28591).GetString(cSession.bDataArray, 0, iBytesTransferred)
+            cSession.sBuffer &= clsMailHandler.LATIN1.GetString(cSession.bDataArray, 0, iBytesTransferred)
 
             Dim iPos As Integer
             Do
